@@ -9,7 +9,7 @@ root=$PWD
 run=$root/.run
 export MONO_IOMAP=all
 for project in 001_DiscoveryService/src/DiscoveryService.csproj \
-               003_GoogleResearchLibraryVBNet/src/GoogleResearchLibraryVBNet.vbproj; do
+               stubs/GoogleSearch/GoogleSearch.vbproj; do
     dotnet build -nologo -v q "$project"
 done
 

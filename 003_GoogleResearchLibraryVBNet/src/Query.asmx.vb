@@ -157,7 +157,7 @@ Imports GoogleResearchLibraryVBNet.com.google.api
 
                 'Logo
                 .WriteStartElement("Image")
-                .WriteAttributeString("source", httpPath & "/gLogo.gif")
+                .WriteAttributeString("source", httpPath & "gLogo.gif")
                 .WriteEndElement()
 
                 For Each result As ResultElement In searchResults.resultElements
@@ -215,7 +215,7 @@ Imports GoogleResearchLibraryVBNet.com.google.api
 
                 'Write footer
                 .WriteStartElement("Image")
-                .WriteAttributeString("source", httpPath & "/oz15owide.gif")
+                .WriteAttributeString("source", httpPath & "oz15owide.gif")
                 .WriteEndElement()
 
                 ' Closes Content, then Results, in reverse order of opening. Close flushes before
