@@ -8,10 +8,13 @@ cd "$(dirname "$0")"
 root=$PWD
 run=$root/.run
 export MONO_IOMAP=all
-for project in 001_DiscoveryService/src/DiscoveryService.csproj \
+for project in 001_DiscoveryService/src/DiscoveryService.csproj 002_ResearchPane/src/ResearchPane.vbproj \
                stubs/GoogleSearch/GoogleSearch.vbproj; do
     dotnet build -nologo -v q "$project"
 done
+data=002_ResearchPane/src/App_Data
+rm -f $data/ResearchPane.db
+sqlite3 $data/ResearchPane.db < $data/ResearchPane.sql
 
 mkdir -p "$run"
 cat > "$run/nginx.conf" <<CONF
