@@ -48,4 +48,17 @@ mono_pid=$!
 nginx -c "$run/nginx.conf" -p "$run" &
 nginx_pid=$!
 trap 'kill $nginx_pid $mono_pid 2>/dev/null' EXIT
+for _ in $(seq 60); do
+    curl -sf -o /dev/null "http://127.0.0.1:8080/ResearchPane/QueryProcessor.asmx?wsdl" && break
+    sleep 1
+done
+
+if [ "${1:-}" = test ]; then
+    status=0
+    for tests in 001_DiscoveryService/tests 002_ResearchPane/tests 003_GoogleResearchLibraryVBNet/tests; do
+        dotnet test "$tests" || status=1
+    done
+    exit $status
+fi
+echo "Serving on http://127.0.0.1:8080/ (Ctrl+C stops)"
 wait
