@@ -7,7 +7,6 @@ set -euo pipefail
 cd "$(dirname "$0")"
 root=$PWD
 run=$root/.run
-export MONO_IOMAP=all
 for project in 001_DiscoveryService/src/DiscoveryService.csproj 002_ResearchPane/src/ResearchPane.vbproj \
                stubs/GoogleSearch/GoogleSearch.vbproj; do
     dotnet build -nologo -v q "$project"
