@@ -17,11 +17,12 @@ Public Class GoogleSearchService
 
         Dim matches As New List(Of ResultElement)
         For Each page As XmlElement In pages.DocumentElement.SelectNodes("Page")
-            Dim text As String = page("Title").InnerText & " " & page("Snippet").InnerText
+            Dim found As New ResultElement With {.title = page("Title").InnerText, .snippet = page("Snippet").InnerText, _
+                .summary = page("Summary").InnerText, .URL = page("URL").InnerText, _
+                .hostName = New Uri(page("URL").InnerText).Host, .cachedSize = "", .directoryTitle = ""}
+            Dim text As String = found.title & " " & found.snippet
             If words.Length > 0 AndAlso words.All(Function(word) text.IndexOf(word, StringComparison.OrdinalIgnoreCase) >= 0) Then
-                matches.Add(New ResultElement With {.title = page("Title").InnerText, .snippet = page("Snippet").InnerText, _
-                    .summary = page("Summary").InnerText, .URL = page("URL").InnerText, _
-                    .hostName = New Uri(page("URL").InnerText).Host, .cachedSize = "", .directoryTitle = ""})
+                matches.Add(found)
             End If
         Next
 
