@@ -1025,6 +1025,7 @@ Public Class QueryProcessor
                     .WriteElementString("Text", strRecordsetProducts("ModelNumber") & " - " & strRecordsetProducts("ModelName"))
                     .WriteEndElement()
                 Loop
+                strRecordsetProducts.Close()
                 ' Closes the per-category heading before the next category is read.
                 .WriteEndElement()
 
@@ -1032,8 +1033,8 @@ Public Class QueryProcessor
             ' Closes the Products By Category heading.
             .WriteEndElement()
 
-            If Not strRecordsetProducts Is Nothing Then
-                strRecordsetProducts.Close()
+            If Not strRecordsetCategory Is Nothing Then
+                strRecordsetCategory.Close()
             End If
 
             ' Lead the user to the all encompassing Advanced Product Search if they

@@ -27,6 +27,21 @@ Public Class QueryProcessorTests
         Return Named(results, "NewQuery").Select(Function(element) element.@query).ToArray()
     End Function
 
+    ''' <summary>
+    ''' How many files that this machine's processes hold open are the data store.
+    ''' </summary>
+    Private Shared Function OpenDataStoreFiles() As Integer
+        Dim count As Integer = 0
+        For Each process As String In IO.Directory.GetDirectories("/proc")
+            Try
+                count += New IO.DirectoryInfo(process & "/fd").GetFileSystemInfos().Count(Function(file) String.Concat(file.LinkTarget).EndsWith("ResearchPane.db"))
+            Catch
+                ' Not a process, gone, or not this user's.
+            End Try
+        Next
+        Return count
+    End Function
+
     <Fact>
     Public Sub ModelNumberGivesTheProductDetails()
         Dim results As XElement = Query("cm100", "Microsoft Word")
@@ -70,6 +85,8 @@ Public Class QueryProcessorTests
                      Named(results, "P").First().Value)
         Assert.Equal({"Communications", "Disguises", "Surveillance", "CM100", "CM200", "DG100", "DG200", "SV100", "SV200", AdvancedSearch}, _
                      NewQueries(results))
+        ' Each reader it opened is closed, and its connection with it.
+        Assert.Equal(0, OpenDataStoreFiles())
     End Sub
 
     <Fact>
