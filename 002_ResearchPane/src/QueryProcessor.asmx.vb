@@ -233,11 +233,11 @@ Public Class QueryProcessor
         ' Always writes a Form followed by a Content block. Products are queried only when a
         ' category was chosen, so the first display of the form shows neither results nor the
         ' zero-results note.
-        Dim strRecordsetCategoryList As OleDbDataReader
+        Dim rdrCategoryList As OleDbDataReader
         Dim StreamFlipper As New MemoryStream
         Dim SR As StreamReader
         Dim XTW As XmlTextWriter
-        Dim strRecordsetAdvancedSearch As OleDbDataReader
+        Dim rdrAdvancedSearch As OleDbDataReader
         Dim Exp As Exception
         Dim intRecordCount As Integer
         ' Passing Nothing as the encoding makes the writer emit UTF-8, which the default
@@ -269,23 +269,23 @@ Public Class QueryProcessor
             .WriteElementString("Text", "All Categories")
             .WriteEndElement()
 
-            strRecordsetCategoryList = Utils.GetData_CategoryList
+            rdrCategoryList = Utils.GetData_CategoryList
 
-            Do While strRecordsetCategoryList.Read
+            Do While rdrCategoryList.Read
                 .WriteStartElement("Option")
-                .WriteAttributeString("id", CStr(strRecordsetCategoryList("CategoryName")))
+                .WriteAttributeString("id", CStr(rdrCategoryList("CategoryName")))
                 ' Marks the previously chosen category so the radio group keeps that choice across
                 ' requeries.
-                If strRecordsetCategoryList("CategoryName") = category Then .WriteAttributeString("selected", "true")
-                .WriteElementString("Text", CStr(strRecordsetCategoryList("CategoryName")))
+                If rdrCategoryList("CategoryName") = category Then .WriteAttributeString("selected", "true")
+                .WriteElementString("Text", CStr(rdrCategoryList("CategoryName")))
                 .WriteEndElement()
             Loop
 
             ' Close the RadioGroup object
             .WriteEndElement()
 
-            If Not strRecordsetCategoryList Is Nothing Then
-                strRecordsetCategoryList.Close()
+            If Not rdrCategoryList Is Nothing Then
+                rdrCategoryList.Close()
             End If
             ' ============================================
             ' The low price edit
@@ -371,13 +371,13 @@ Public Class QueryProcessor
 
                 ' Determine if a category was selected or not
                 If Not category = "" Then
-                    strRecordsetAdvancedSearch = Utils.GetData_DataProductsAdvancedSearch(category, lowPrice, highPrice, inStock)
+                    rdrAdvancedSearch = Utils.GetData_DataProductsAdvancedSearch(category, lowPrice, highPrice, inStock)
 
                     ' This rule is written only when a category was chosen; the Catch writes its
                     ' own rule.
                     .WriteElementString("HorizontalRule", "")
 
-                    Do While strRecordsetAdvancedSearch.Read
+                    Do While rdrAdvancedSearch.Read
 
                         intRecordCount = intRecordCount + 1
                         ' The lead-in sentence is written only before the first row, so zero rows
@@ -390,18 +390,18 @@ Public Class QueryProcessor
 
                         .WriteStartElement("Char")
                         .WriteAttributeString("bold", "true")
-                        .WriteString(CStr(strRecordsetAdvancedSearch("ModelName") & ":"))
+                        .WriteString(CStr(rdrAdvancedSearch("ModelName") & ":"))
                         .WriteEndElement()
                         ' Each description is cut to its first 80 characters and "...." is always
                         ' appended. A 30-character description appears whole, followed by "....".
-                        .WriteString(" " & Left(CStr(strRecordsetAdvancedSearch("Description")), 80) & "....")
+                        .WriteString(" " & Left(CStr(rdrAdvancedSearch("Description")), 80) & "....")
 
                         .WriteEndElement()
 
                         ' Create a new query for the user based on the current product listed
                         ' so that they can easily view more detail.
                         .WriteStartElement("NewQuery")
-                        .WriteAttributeString("query", CStr(strRecordsetAdvancedSearch("ModelNumber")))
+                        .WriteAttributeString("query", CStr(rdrAdvancedSearch("ModelNumber")))
                         .WriteElementString("Text", "Product Details ...")
                         .WriteEndElement()
 
@@ -437,8 +437,8 @@ Public Class QueryProcessor
 
             Finally
                 ' The reader stays Nothing when no category was chosen, hence the check.
-                If Not strRecordsetAdvancedSearch Is Nothing Then
-                    strRecordsetAdvancedSearch.Close()
+                If Not rdrAdvancedSearch Is Nothing Then
+                    rdrAdvancedSearch.Close()
                 End If
 
             End Try
@@ -470,35 +470,35 @@ Public Class QueryProcessor
         Dim StreamFlipper As New MemoryStream
         Dim SR As StreamReader
         Dim XTW As XmlTextWriter
-        Dim strRecordsetProducts As OleDbDataReader
+        Dim rdrProducts As OleDbDataReader
         XTW = New XmlTextWriter(StreamFlipper, Nothing)
 
-        strRecordsetProducts = Utils.GetData_ProductDetails(queryTerm)
+        rdrProducts = Utils.GetData_ProductDetails(queryTerm)
 
         ' Every matching row gets its own Content block. When no row matches, nothing is written
         ' and an empty string is returned, which tells Query to try the category search.
-        Do While strRecordsetProducts.Read
+        Do While rdrProducts.Read
             With XTW
                 .WriteStartElement("Content", "urn:Microsoft.Search.Response.Content")
                 .WriteStartElement("P")
                 .WriteStartElement("Char")
                 .WriteAttributeString("bold", "true")
-                .WriteString(CStr(strRecordsetProducts("ModelName")))
+                .WriteString(CStr(rdrProducts("ModelName")))
                 .WriteEndElement()
                 .WriteStartElement("Char")
                 .WriteAttributeString("light", "true")
-                .WriteString(" (" & strRecordsetProducts("ModelNumber") & ")")
+                .WriteString(" (" & rdrProducts("ModelNumber") & ")")
                 .WriteEndElement()
                 .WriteEndElement()
 
-                .WriteElementString("P", CStr(strRecordsetProducts("Description")))
+                .WriteElementString("P", CStr(rdrProducts("Description")))
 
                 .WriteElementString("HorizontalRule", "")
 
                 .WriteStartElement("Image")
                 ' The image is expected at images/<ModelNumber>.gif under the HTTP path; a
                 ' ModelNumber of "X100" gives ".../images/X100.gif".
-                .WriteAttributeString("source", Utils.GetHTTPPath() & "images/" & strRecordsetProducts("ModelNumber") & ".gif")
+                .WriteAttributeString("source", Utils.GetHTTPPath() & "images/" & rdrProducts("ModelNumber") & ".gif")
                 .WriteEndElement()
 
                 .WriteElementString("HorizontalRule", "")
@@ -511,24 +511,24 @@ Public Class QueryProcessor
                 .WriteElementString("Name", "Unit Cost")
                 ' Format with "Currency" uses the server's current culture for the symbol and
                 ' separators.
-                .WriteElementString("Value", Format(strRecordsetProducts("UnitCost"), "Currency"))
+                .WriteElementString("Value", Format(rdrProducts("UnitCost"), "Currency"))
                 .WriteEndElement()
 
                 .WriteStartElement("Record")
                 .WriteElementString("Name", "Units In Stock")
-                .WriteElementString("Value", CStr(strRecordsetProducts("UnitsInStock")))
+                .WriteElementString("Value", CStr(rdrProducts("UnitsInStock")))
                 .WriteEndElement()
 
                 .WriteStartElement("Record")
                 .WriteElementString("Name", "Product Category")
-                .WriteElementString("Value", CStr(strRecordsetProducts("CategoryName")))
+                .WriteElementString("Value", CStr(rdrProducts("CategoryName")))
 
                 ' This Actions element sits inside the Product Category record, so the action
                 ' belongs to that row. Its query is the category name, which Query tries first as
                 ' product details and then as a category.
                 .WriteStartElement("Actions")
                 .WriteStartElement("NewQuery")
-                .WriteAttributeString("query", CStr(strRecordsetProducts("CategoryName")))
+                .WriteAttributeString("query", CStr(rdrProducts("CategoryName")))
                 .WriteElementString("Text", "View Category Details")
                 .WriteEndElement()
                 .WriteEndElement()
@@ -537,7 +537,7 @@ Public Class QueryProcessor
 
                 .WriteStartElement("Record")
                 .WriteElementString("Name", "Model Number")
-                .WriteElementString("Value", CStr(strRecordsetProducts("ModelNumber")))
+                .WriteElementString("Value", CStr(rdrProducts("ModelNumber")))
                 .WriteEndElement()
 
                 .WriteEndElement()
@@ -559,7 +559,7 @@ Public Class QueryProcessor
                         ' element written next is bound to this namespace. WriteRaw does not
                         ' declare it.
                         .WriteAttributeString("xmlns:pn", "urn:schemas-microsoft-com.office11demos.ProductAnalysis")
-                        .WriteRaw("<pn:ProductName ProductID='" & strRecordsetProducts("ProductID") & "' CategoryID='" & strRecordsetProducts("CategoryID") & "'>" & strRecordsetProducts("ModelNumber") & "</pn:ProductName>")
+                        .WriteRaw("<pn:ProductName ProductID='" & rdrProducts("ProductID") & "' CategoryID='" & rdrProducts("CategoryID") & "'>" & rdrProducts("ModelNumber") & "</pn:ProductName>")
                         .WriteEndElement()
                         .WriteEndElement()
                         .WriteEndElement()
@@ -569,7 +569,7 @@ Public Class QueryProcessor
                 ' knows that there are a bit more information out there.  Only give the top 2 products
                 ' that are selected as "Top Products" although you could list all of them if you wanted
                 ' to.
-                Dim strRecordsetTopProducts As OleDbDataReader
+                Dim rdrTopProducts As OleDbDataReader
                 ' The heading is written and closed even when the category has no top products.
                 .WriteStartElement("Heading")
                 .WriteAttributeString("collapsed", "true")
@@ -577,18 +577,18 @@ Public Class QueryProcessor
 
                 ' CategoryID must convert to Integer; a DBNull value makes CInt throw and the call
                 ' fails.
-                strRecordsetTopProducts = Utils.GetData_ProductsTopList(CInt(strRecordsetProducts("CategoryID")))
+                rdrTopProducts = Utils.GetData_ProductsTopList(CInt(rdrProducts("CategoryID")))
 
-                Do While strRecordsetTopProducts.Read
+                Do While rdrTopProducts.Read
                     .WriteStartElement("NewQuery")
-                    .WriteAttributeString("query", strRecordsetTopProducts("ModelNumber"))
-                    .WriteElementString("Text", strRecordsetTopProducts("ModelNumber") & " - " & strRecordsetTopProducts("ModelName"))
+                    .WriteAttributeString("query", rdrTopProducts("ModelNumber"))
+                    .WriteElementString("Text", rdrTopProducts("ModelNumber") & " - " & rdrTopProducts("ModelName"))
                     .WriteEndElement()
                 Loop
                 .WriteEndElement()
 
-                If Not strRecordsetTopProducts Is Nothing Then
-                    strRecordsetTopProducts.Close()
+                If Not rdrTopProducts Is Nothing Then
+                    rdrTopProducts.Close()
                 End If
 
                 .WriteElementString("HorizontalRule", "")
@@ -609,8 +609,8 @@ Public Class QueryProcessor
 
         Loop
 
-        If Not strRecordsetProducts Is Nothing Then
-            strRecordsetProducts.Close()
+        If Not rdrProducts Is Nothing Then
+            rdrProducts.Close()
         End If
 
         StreamFlipper.Flush()
@@ -629,13 +629,13 @@ Public Class QueryProcessor
         Dim StreamFlipper As New MemoryStream
         Dim SR As StreamReader
         Dim XTW As New XmlTextWriter(StreamFlipper, Nothing)
-        Dim strRecordsetCategory As OleDbDataReader
+        Dim rdrCategory As OleDbDataReader
 
         ' Every category row matching the term produces its own Content block. No match returns an
         ' empty string, which sends Query on to the keyword search.
-        strRecordsetCategory = Utils.GetData_DataCategorySearch(queryTerm)
+        rdrCategory = Utils.GetData_DataCategorySearch(queryTerm)
 
-        Do While strRecordsetCategory.Read
+        Do While rdrCategory.Read
 
             With XTW
                 .WriteStartElement("Content", "urn:Microsoft.Search.Response.Content")
@@ -644,19 +644,19 @@ Public Class QueryProcessor
                 .WriteStartElement("Char")
                 .WriteAttributeString("bold", "true")
                 .WriteAttributeString("italic", "true")
-                .WriteString("Products for category " & UCase(strRecordsetCategory("CategoryName")))
+                .WriteString("Products for category " & UCase(rdrCategory("CategoryName")))
 
                 .WriteEndElement()
                 .WriteEndElement()
 
-                Dim strRecordsetProducts As OleDbDataReader
+                Dim rdrProducts As OleDbDataReader
                 .WriteStartElement("Heading")
                 .WriteAttributeString("collapsed", "true")
 
                 ' Products are fetched by the ID of the matched category, not by the query text.
-                strRecordsetProducts = Utils.GetData_DataProductsForCategoryID(CInt(strRecordsetCategory("CategoryID")))
+                rdrProducts = Utils.GetData_DataProductsForCategoryID(CInt(rdrCategory("CategoryID")))
 
-                Do While strRecordsetProducts.Read
+                Do While rdrProducts.Read
 
                     ' Each product is a nested Heading inside the collapsed category heading
                     ' opened above.
@@ -664,20 +664,20 @@ Public Class QueryProcessor
 
                     .WriteAttributeString("collapsible", "true")
 
-                    .WriteElementString("Text", CStr(strRecordsetProducts("ModelName")))
+                    .WriteElementString("Text", CStr(rdrProducts("ModelName")))
 
-                    .WriteElementString("P", CStr(strRecordsetProducts("Description")))
+                    .WriteElementString("P", CStr(rdrProducts("Description")))
 
                     .WriteStartElement("P")
                     .WriteStartElement("Char")
                     .WriteAttributeString("bold", "true")
                     .WriteString("Product Price: ")
                     .WriteEndElement()
-                    .WriteElementString("Char", Format(strRecordsetProducts("UnitCost"), "Currency"))
+                    .WriteElementString("Char", Format(rdrProducts("UnitCost"), "Currency"))
                     .WriteEndElement()
 
                     .WriteStartElement("NewQuery")
-                    .WriteAttributeString("query", CStr(strRecordsetProducts("ModelNumber")))
+                    .WriteAttributeString("query", CStr(rdrProducts("ModelNumber")))
                     .WriteElementString("Text", "Product Details ...")
                     .WriteEndElement()
 
@@ -693,9 +693,9 @@ Public Class QueryProcessor
                     ' and has very little documentation to it.  Refer to the COPY COLLAPSIBLE TEMPLATES documentaiton
                     ' to help with this action.  Basically, it wants you to know the HEADING summary, the main
                     ' content window and also the Children (which ive defined through the newquery's action.
-                    .WriteElementString("Data", CStr(strRecordsetProducts("ModelName")) & " - " & _
-                                                    CStr(strRecordsetProducts("Description")) & _
-                                                " (Product Price: " & Format(strRecordsetProducts("UnitCost"), "Currency") & ")")
+                    .WriteElementString("Data", CStr(rdrProducts("ModelName")) & " - " & _
+                                                    CStr(rdrProducts("Description")) & _
+                                                " (Product Price: " & Format(rdrProducts("UnitCost"), "Currency") & ")")
 
                     .WriteEndElement()
 
@@ -705,8 +705,8 @@ Public Class QueryProcessor
 
                 Loop
 
-                If Not strRecordsetProducts Is Nothing Then
-                    strRecordsetProducts.Close()
+                If Not rdrProducts Is Nothing Then
+                    rdrProducts.Close()
                 End If
 
                 .WriteEndElement()
@@ -718,8 +718,8 @@ Public Class QueryProcessor
 
         Loop
 
-        If Not strRecordsetCategory Is Nothing Then
-            strRecordsetCategory.Close()
+        If Not rdrCategory Is Nothing Then
+            rdrCategory.Close()
         End If
 
         StreamFlipper.Flush()
@@ -734,7 +734,7 @@ Public Class QueryProcessor
     ''' </summary>
     Private Function Response_CategoryListAsForm(ByVal queryTerm As String) As String
 
-        Dim strRecordsetCategory As OleDbDataReader
+        Dim rdrCategory As OleDbDataReader
         Dim StreamFlipper As New MemoryStream
         Dim SR As StreamReader
         Dim XTW As New XmlTextWriter(StreamFlipper, Nothing)
@@ -762,20 +762,20 @@ Public Class QueryProcessor
 
             .WriteElementString("Text", "Select a different product category: ")
 
-            strRecordsetCategory = Utils.GetData_CategoryList
+            rdrCategory = Utils.GetData_CategoryList
 
             ' Add an option for each category with the proper attributes.
-            Do While strRecordsetCategory.Read
+            Do While rdrCategory.Read
 
                 .WriteStartElement("Option")
                 ' The option id is the category name. It comes back as the requery text and
                 ' becomes the new query, which the category search then matches. The selection
                 ' test below ignores case.
-                .WriteAttributeString("id", CStr(strRecordsetCategory("CategoryName")))
+                .WriteAttributeString("id", CStr(rdrCategory("CategoryName")))
                 ' As we re-query the category summary, keep the same category
                 ' selected as currently selected.
-                If UCase(strRecordsetCategory("CategoryName")) = UCase(queryTerm) Then .WriteAttributeString("selected", "true")
-                .WriteElementString("Text", CStr(strRecordsetCategory("CategoryName")))
+                If UCase(rdrCategory("CategoryName")) = UCase(queryTerm) Then .WriteAttributeString("selected", "true")
+                .WriteElementString("Text", CStr(rdrCategory("CategoryName")))
                 .WriteEndElement()
             Loop
             ' Close the Listbox object
@@ -797,8 +797,8 @@ Public Class QueryProcessor
 
         End With
 
-        If Not strRecordsetCategory Is Nothing Then
-            strRecordsetCategory.Close()
+        If Not rdrCategory Is Nothing Then
+            rdrCategory.Close()
         End If
 
         StreamFlipper.Flush()
@@ -819,7 +819,7 @@ Public Class QueryProcessor
         Dim StreamFlipper As New MemoryStream
         Dim SR As StreamReader
         Dim XTW As New XmlTextWriter(StreamFlipper, Nothing)
-        Dim strRecordsetProducts As OleDbDataReader
+        Dim rdrProducts As OleDbDataReader
         Dim intRecordCount As Integer
 
         With XTW
@@ -830,9 +830,9 @@ Public Class QueryProcessor
                 ' key-word search that has not yet been specified
                 intRecordCount = 0
 
-                strRecordsetProducts = Utils.GetData_ProductKeywordSearch(queryTerm)
+                rdrProducts = Utils.GetData_ProductKeywordSearch(queryTerm)
 
-                Do While strRecordsetProducts.Read
+                Do While rdrProducts.Read
                     intRecordCount = intRecordCount + 1
                     If intRecordCount = 1 Then
                         .WriteStartElement("Content", "urn:Microsoft.Search.Response.Content")
@@ -848,12 +848,12 @@ Public Class QueryProcessor
                     .WriteStartElement("Heading")
                     .WriteAttributeString("collapsible", "true")
                     .WriteAttributeString("collapsed", "false")
-                    .WriteElementString("Text", CStr(strRecordsetProducts("ModelName")))
+                    .WriteElementString("Text", CStr(rdrProducts("ModelName")))
 
                     'name the search term in the description
                     .WriteStartElement("P")
                     ' Prefixing "" makes the argument a String concatenation of the field value.
-                    WriteHighlightedText(XTW, "" & strRecordsetProducts("Description"), queryTerm)
+                    WriteHighlightedText(XTW, "" & rdrProducts("Description"), queryTerm)
                     .WriteEndElement()
 
                     .WriteStartElement("P")
@@ -861,12 +861,12 @@ Public Class QueryProcessor
                     .WriteAttributeString("bold", "true")
                     .WriteString("Product Price: ")
                     .WriteEndElement()
-                    .WriteElementString("Char", Format(strRecordsetProducts("UnitCost"), "Currency"))
+                    .WriteElementString("Char", Format(rdrProducts("UnitCost"), "Currency"))
                     .WriteEndElement()
 
                     ' Lead the user to the Product details for this specific search result.
                     .WriteStartElement("NewQuery")
-                    .WriteAttributeString("query", CStr(strRecordsetProducts("ModelNumber")))
+                    .WriteAttributeString("query", CStr(rdrProducts("ModelNumber")))
                     .WriteElementString("Text", "Product Details ...")
                     .WriteEndElement()
 
@@ -879,7 +879,7 @@ Public Class QueryProcessor
                     .WriteStartElement("Copy")
                     .WriteElementString("Text", "Copy Summary")
                     .WriteEndElement()
-                    .WriteElementString("Data", strRecordsetProducts("ModelName") & " - " & strRecordsetProducts("Description") & " (Product Price: " & Format(strRecordsetProducts("UnitCost"), "Currency") & ")")
+                    .WriteElementString("Data", rdrProducts("ModelName") & " - " & rdrProducts("Description") & " (Product Price: " & Format(rdrProducts("UnitCost"), "Currency") & ")")
                     .WriteEndElement()
 
                     ' End of the Heading object
@@ -903,8 +903,8 @@ Public Class QueryProcessor
 
             Finally
 
-                If Not strRecordsetProducts Is Nothing Then
-                    strRecordsetProducts.Close()
+                If Not rdrProducts Is Nothing Then
+                    rdrProducts.Close()
                 End If
 
             End Try
@@ -957,11 +957,11 @@ Public Class QueryProcessor
     ' for searching for valid information.
     Private Function Response_NoResults(ByVal queryTerm As String) As String
 
-        Dim strRecordsetCategory As OleDbDataReader
+        Dim rdrCategory As OleDbDataReader
         Dim StreamFlipper As New MemoryStream
         Dim SR As StreamReader
         Dim XTW As New XmlTextWriter(StreamFlipper, Nothing)
-        Dim strRecordsetProducts As OleDbDataReader
+        Dim rdrProducts As OleDbDataReader
 
         With XTW
             .WriteStartElement("Content", "urn:Microsoft.Search.Response.Content")
@@ -981,14 +981,14 @@ Public Class QueryProcessor
             .WriteAttributeString("collapsed", "false")
             .WriteElementString("Text", "Categories")
 
-            strRecordsetCategory = Utils.GetData_CategoryList
+            rdrCategory = Utils.GetData_CategoryList
 
-            Do While strRecordsetCategory.Read
+            Do While rdrCategory.Read
 
                 ' Add a new entry for each Category
                 .WriteStartElement("NewQuery")
-                .WriteAttributeString("query", CStr(strRecordsetCategory("CategoryName")))
-                .WriteElementString("Text", CStr(strRecordsetCategory("CategoryName")))
+                .WriteAttributeString("query", CStr(rdrCategory("CategoryName")))
+                .WriteElementString("Text", CStr(rdrCategory("CategoryName")))
                 .WriteEndElement()
 
             Loop
@@ -996,8 +996,8 @@ Public Class QueryProcessor
             ' Closes the Categories heading.
             .WriteEndElement()
 
-            If Not strRecordsetCategory Is Nothing Then
-                strRecordsetCategory.Close()
+            If Not rdrCategory Is Nothing Then
+                rdrCategory.Close()
             End If
 
             ' Create a sub-heading to display all of the available products 
@@ -1008,24 +1008,24 @@ Public Class QueryProcessor
 
             ' The category list is queried a second time because the first reader was closed
             ' above, and a data reader can only be read forward once.
-            strRecordsetCategory = Utils.GetData_CategoryList
+            rdrCategory = Utils.GetData_CategoryList
 
-            Do While strRecordsetCategory.Read
+            Do While rdrCategory.Read
                 .WriteStartElement("Heading")
                 .WriteAttributeString("collapsed", "true")
-                .WriteElementString("Text", CStr(strRecordsetCategory("CategoryName")))
+                .WriteElementString("Text", CStr(rdrCategory("CategoryName")))
 
                 ' Products here come from the top-products list for each category, not the full
                 ' list.
-                strRecordsetProducts = Utils.GetData_ProductsTopList(CInt(strRecordsetCategory("CategoryID")))
+                rdrProducts = Utils.GetData_ProductsTopList(CInt(rdrCategory("CategoryID")))
 
-                Do While strRecordsetProducts.Read
+                Do While rdrProducts.Read
                     .WriteStartElement("NewQuery")
-                    .WriteAttributeString("query", strRecordsetProducts("ModelNumber"))
-                    .WriteElementString("Text", strRecordsetProducts("ModelNumber") & " - " & strRecordsetProducts("ModelName"))
+                    .WriteAttributeString("query", rdrProducts("ModelNumber"))
+                    .WriteElementString("Text", rdrProducts("ModelNumber") & " - " & rdrProducts("ModelName"))
                     .WriteEndElement()
                 Loop
-                strRecordsetProducts.Close()
+                rdrProducts.Close()
                 ' Closes the per-category heading before the next category is read.
                 .WriteEndElement()
 
@@ -1033,8 +1033,8 @@ Public Class QueryProcessor
             ' Closes the Products By Category heading.
             .WriteEndElement()
 
-            If Not strRecordsetCategory Is Nothing Then
-                strRecordsetCategory.Close()
+            If Not rdrCategory Is Nothing Then
+                rdrCategory.Close()
             End If
 
             ' Lead the user to the all encompassing Advanced Product Search if they
