@@ -57,7 +57,7 @@ Imports GoogleResearchLibraryVBNet.com.google.api
     ''' ASMX builds a new instance for each call, so these run per request and need
     ''' HttpContext.Current. A missing ResultsPerPage gives 0, and a non-numeric value throws here.
     ''' </summary>
-    Private PageCount As Integer = Convert.ToInt32(System.Configuration.ConfigurationSettings.AppSettings("ResultsPerPage"))
+    Private ResultsPerPage As Integer = Convert.ToInt32(System.Configuration.ConfigurationSettings.AppSettings("ResultsPerPage"))
     ''' <summary>
     ''' Folder of the requested .asmx, where ResponseWrapper.xml is read from.
     ''' </summary>
@@ -142,13 +142,13 @@ Imports GoogleResearchLibraryVBNet.com.google.api
         Try
             Dim searchResults As GoogleSearchResult = g.doGoogleSearch( _
                                         System.Configuration.ConfigurationSettings.AppSettings("GoogleKey"), _
-                                        queryString, startAt, PageCount, True, "", True, "", "", "")
+                                        queryString, startAt, ResultsPerPage, True, "", True, "", "", "")
 
             'Openning response <Results>
             With xmlTxtWtr
                 .WriteElementString("StartAt", startAt.ToString())
                 ' Reports the configured page size, not how many results came back.
-                .WriteElementString("Count", PageCount.ToString())
+                .WriteElementString("Count", ResultsPerPage.ToString())
                 .WriteElementString("TotalAvailable", searchResults.estimatedTotalResultsCount.ToString())
                 .WriteStartElement("Results")
 
