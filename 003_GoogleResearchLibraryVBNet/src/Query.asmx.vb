@@ -138,9 +138,9 @@ Imports GoogleResearchLibraryVBNet.com.google.api
         ' declaration to InnerXml of an element would fail.
         Dim xmlTxtWtr As XmlTextWriter = New XmlTextWriter(writer)
 
-        Dim g As New GoogleSearchService
+        Dim searchService As New GoogleSearchService
         Try
-            Dim searchResults As GoogleSearchResult = g.doGoogleSearch( _
+            Dim searchResults As GoogleSearchResult = searchService.doGoogleSearch( _
                                         System.Configuration.ConfigurationSettings.AppSettings("GoogleKey"), _
                                         queryString, startAt, ResultsPerPage, True, "", True, "", "", "")
 
@@ -239,14 +239,14 @@ Imports GoogleResearchLibraryVBNet.com.google.api
     ''' with its spaces, e.g. "a ... b" becomes "ab".
     ''' </summary>
     Private Function StripHtml(ByVal html As String) As String
-        Dim hr As StringBuilder = New StringBuilder(html)
-        hr.Replace("<b>", "")
-        hr.Replace("</b>", "")
-        hr.Replace("<br>", "")
-        hr.Replace("&quot;", "")
-        hr.Replace(" ... ", "")
-        hr.Replace("&amp;", "&")
-        Return hr.ToString()
+        Dim stripped As StringBuilder = New StringBuilder(html)
+        stripped.Replace("<b>", "")
+        stripped.Replace("</b>", "")
+        stripped.Replace("<br>", "")
+        stripped.Replace("&quot;", "")
+        stripped.Replace(" ... ", "")
+        stripped.Replace("&amp;", "&")
+        Return stripped.ToString()
     End Function
 
     <WebMethod()> Public Function Status() As String
