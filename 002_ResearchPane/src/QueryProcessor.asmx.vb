@@ -216,7 +216,7 @@ Public Class QueryProcessor
         xmlResponseTemplate.SelectSingleNode("//ns:Results", nsResponseWrapper).InnerXml = strResults.ToString
 
         'Return the results back to the calling application.
-        Return xmlResponseTemplate.InnerXml.ToString
+        Return xmlResponseTemplate.InnerXml
 
     End Function
 
@@ -458,7 +458,7 @@ Public Class QueryProcessor
         ' an empty string.
         StreamFlipper.Position = 0
         SR = New StreamReader(StreamFlipper)
-        Return SR.ReadToEnd.ToString
+        Return SR.ReadToEnd
 
     End Function
 
@@ -616,7 +616,7 @@ Public Class QueryProcessor
         StreamFlipper.Flush()
         StreamFlipper.Position = 0
         SR = New StreamReader(StreamFlipper)
-        Return SR.ReadToEnd.ToString
+        Return SR.ReadToEnd
 
     End Function
 
@@ -725,7 +725,7 @@ Public Class QueryProcessor
         StreamFlipper.Flush()
         StreamFlipper.Position = 0
         SR = New StreamReader(StreamFlipper)
-        Return SR.ReadToEnd.ToString
+        Return SR.ReadToEnd
 
     End Function
 
@@ -804,7 +804,7 @@ Public Class QueryProcessor
         StreamFlipper.Flush()
         StreamFlipper.Position = 0
         SR = New StreamReader(StreamFlipper)
-        Return SR.ReadToEnd.ToString
+        Return SR.ReadToEnd
 
     End Function
 
@@ -916,7 +916,7 @@ Public Class QueryProcessor
         StreamFlipper.Flush()
         StreamFlipper.Position = 0
         SR = New StreamReader(StreamFlipper)
-        Return SR.ReadToEnd.ToString
+        Return SR.ReadToEnd
 
     End Function
 
@@ -1053,10 +1053,7 @@ Public Class QueryProcessor
             .WriteEndElement()
 
             ' Display the message and close the RESULTS content object
-            Dim strMessage As String
-            strMessage = "Congratulations, you have successfully infiltrated TaldeZa.com! TaldeZa is a fictitious 'click and mortar' retailer that sells ultra-cool spy gear on its Web site. A lighthearted look at some very serious requirements, the TaldeZa Product Information Research Pane demonstrates how extraordinarily simple it is to create powerful research tool for users. Also check out other TaldeZa samples at www.TaldeZa.com."
-
-            .WriteElementString("P", strMessage)
+            .WriteElementString("P", "Congratulations, you have successfully infiltrated TaldeZa.com! TaldeZa is a fictitious 'click and mortar' retailer that sells ultra-cool spy gear on its Web site. A lighthearted look at some very serious requirements, the TaldeZa Product Information Research Pane demonstrates how extraordinarily simple it is to create powerful research tool for users. Also check out other TaldeZa samples at www.TaldeZa.com.")
             ' Closes the Content block opened at the start.
             .WriteEndElement()
 
@@ -1067,7 +1064,7 @@ Public Class QueryProcessor
         StreamFlipper.Flush()
         StreamFlipper.Position = 0
         SR = New StreamReader(StreamFlipper)
-        Return SR.ReadToEnd.ToString
+        Return SR.ReadToEnd
 
     End Function
 

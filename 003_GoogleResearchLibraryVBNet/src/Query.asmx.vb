@@ -85,7 +85,7 @@ Imports GoogleResearchLibraryVBNet.com.google.api
         ' No external DTD or entity is fetched while parsing the incoming text.
         queryDocument.XmlResolver = Nothing
         Try
-            queryDocument.LoadXml(queryXml.ToString())
+            queryDocument.LoadXml(queryXml)
             Dim qNamespaceManager As XmlNamespaceManager = New XmlNamespaceManager(queryDocument.NameTable)
             qNamespaceManager.AddNamespace("ns", "urn:Microsoft.Search.Query")
             qNamespaceManager.AddNamespace("oc", "urn:Microsoft.Search.Query.Office.Context")
@@ -96,7 +96,7 @@ Imports GoogleResearchLibraryVBNet.com.google.api
             'Retrieve current response start index
             Try
                 'If pages were jumped
-                startAt = Convert.ToInt32(queryDocument.SelectSingleNode("//ns:StartAt", qNamespaceManager).InnerText.ToString())
+                startAt = Convert.ToInt32(queryDocument.SelectSingleNode("//ns:StartAt", qNamespaceManager).InnerText)
             Catch
                 ' A missing or non-numeric StartAt means the first page.
                 startAt = 1
@@ -123,7 +123,7 @@ Imports GoogleResearchLibraryVBNet.com.google.api
         'Get Google results
         range.InnerXml = QueryGoogle(Keyword, startAt)
         'Return xml string
-        Return (EmptyResponse.InnerXml.ToString())
+        Return (EmptyResponse.InnerXml)
 
     End Function
 

@@ -54,7 +54,7 @@ Imports System.Xml
 
         ' Folder of this .asmx. A missing RegistrationResponse.xml is not caught here and surfaces
         ' as a SOAP fault.
-        Dim PhysicalPath As String = HttpContext.Current.Server.MapPath(".").ToString()
+        Dim PhysicalPath As String = HttpContext.Current.Server.MapPath(".")
         ' Ends with "/", so service file names are appended directly below.
         Dim HttpPath As String = System.Configuration.ConfigurationSettings.AppSettings("ServerPath") & HttpContext.Current.Request.ApplicationPath & "/"
         Dim RegistrationResponse As XmlDocument = New XmlDocument
@@ -76,7 +76,7 @@ Imports System.Xml
         Dim aboutPath As XmlNode = RegistrationResponse.SelectSingleNode("//ns:AboutPath", namespaceManager)
         aboutPath.InnerText = HttpPath & "about.asmx"
 
-        Return (RegistrationResponse.InnerXml.ToString())
+        Return (RegistrationResponse.InnerXml)
 
     End Function
 
