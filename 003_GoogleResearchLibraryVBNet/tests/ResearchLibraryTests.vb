@@ -26,7 +26,7 @@ Public Class ResearchLibraryTests
     <Fact>
     Public Sub QueryGivesAHeadingForEachMatchingPage()
         Dim range As XElement = Query(QueryPacket("WEB", "Microsoft Word"))
-        Assert.Equal({"1", "10", "5"}, {"StartAt", "Count", "TotalAvailable"}.Select(Function(name) range.Elements().Single(Function(element) element.Name.LocalName = name).Value))
+        Assert.Equal({"1", "10", "5"}, {"StartAt", "Count", "TotalAvailable"}.Select(Function(name) Named(range, name).Single().Value))
         Assert.Equal({"Mono: cross platform .NET", "nginx web server", "SOAP specifications", "Extensible Markup Language (XML)", "Debian: the universal operating system"}, _
                      Headings(range))
         ' A page with no summary gets no description line.
